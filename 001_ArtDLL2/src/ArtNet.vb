@@ -319,7 +319,7 @@ Public Class ArtNet
                     End If
                     bytNetMsb = Data(12)
                     bytNetLsb = Data(13)
-                    shrtUniverse = MakeInt16(Data(15), Data(14))
+                    shrtUniverse = MakeInt16(Data(14), Data(15))
                     shrtNumLen = MakeInt16(Data(17), Data(16))
 
                     ' DMX data

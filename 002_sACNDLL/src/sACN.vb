@@ -258,11 +258,10 @@ Public Class sACN
     ''' Swaps the two bytes so a value stored little-endian goes out big-endian on the wire. For
     ''' example, &amp;H10 becomes &amp;H1000, which is sent as 00 10.
     ''' </summary>
-    Private Function End16(ByVal iNum As Int16) As Int16
-        Dim ret As Int16
+    Private Function End16(ByVal iNum As UInt16) As UInt16
+        Dim ret As UInt16
         ret = ((iNum And &HFF) * &H100)
         End16 = (ret Or ((iNum And -256) / &H100))
-        End16 = (End16 - IIf(End16 > 32767, 65536, 0))
         Return End16
     End Function
 

@@ -1,0 +1,39 @@
+<Collection("Net")>
+Public Class SacnTests
+    Private ReadOnly Net As NetFixture
+
+    Public Sub New(fixture As NetFixture)
+        Net = fixture
+    End Sub
+
+    <Fact>
+    Public Sub UniverseGoesOutHighByteFirst()
+        Using p = Peer("239.255.0.1", 5568)
+            For Each u In {128, 63999}
+                Net.Acn(0) = u
+                Net.Acn.SendDMX(0, {1}, 1)
+                Dim d = Take(p)
+                Assert.Equal(New Byte() {CByte(u \ 256), CByte(u Mod 256)}, d.Skip(113).Take(2))
+                Assert.Equal(New Byte() {0, &H10}, d.Take(2))
+                Assert.Equal(New Byte() {0, 1}, d.Skip(121).Take(2))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SetDestinationAddrMovesTheSlot()
+        Try
+            Using p = Peer("239.255.0.9", 5568)
+                Net.Acn.SetDestinationAddr(0) = "239.255.0.9"
+                Net.Acn.SendDMX(0, {42}, 1)
+                Assert.Equal(42, Take(p)(126))
+                Net.Acn.SetDestinationAddr(0) = "not-an-ip"
+                Assert.Equal("239.255.0.9", Net.Acn.SetDestinationAddr(0))
+                Net.Acn.SendDMX(0, {43}, 1)
+                Assert.Equal(43, Take(p)(126))
+            End Using
+        Finally
+            Net.Acn.SetDestinationAddr(0) = "239.255.0.1"
+        End Try
+    End Sub
+End Class

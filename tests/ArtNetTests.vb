@@ -36,6 +36,21 @@ Public Class ArtNetTests
     End Function
 
     <Fact>
+    Public Sub ArtNetSendDMXSendsArtDmx()
+        Net.Art.SetBroadcastAddr = "127.0.0.2"
+        Net.Art.SetNetwork = 3
+        Using p = Peer("127.0.0.2", 6454)
+            Net.Art.SendDMX(7, New Byte(512) {}, 513)
+            Net.Art.SendDMX(7, {11, 22, 33}, 3)
+            Dim d = Take(p)
+            Assert.Equal(21, d.Length)
+            Assert.Equal("Art-Net" & Chr(0), Text.Encoding.ASCII.GetString(d, 0, 8))
+            Assert.Equal(New Byte() {&H0, &H50, 0, 14}, d.Skip(8).Take(4))
+            Assert.Equal(New Byte() {7, 3, 0, 3, 11, 22, 33}, d.Skip(14))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ArtDmxRaisesDmxRecievedWithUniverse()
         Send("127.0.0.1", Text.Encoding.ASCII.GetBytes("not an Art-Net packet"),
              Packet(0, &H50, 0, 0, 1, 0, 0, 2, 5, 6), Packet(0, &H50, 0, 0, 3, 2, 0, 1, 7))

@@ -89,9 +89,8 @@ Public Class ArtNetTests
             .SetUniverse3 = 13
             .SetUniverse4 = 14
         End With
-        Using p = Peer("127.0.0.2", 6454), s As New UdpClient()
-            Dim poll = Packet(0, &H20, 0, 0)
-            s.Send(poll, poll.Length, "127.0.0.1", 6454)
+        Using p = Peer("127.0.0.2", 6454)
+            Send("127.0.0.1", Packet(0, &H20, 0, 0))
             Dim d = Take(p)
             Assert.Equal(240, d.Length)
             Assert.Equal(New Byte() {0, &H21, 127, 0, 0, 4}, d.Skip(8).Take(6))

@@ -61,6 +61,15 @@ Public Class ArtNetTests
         Assert.Equal(2 * 256 + 3, r.Item1)
         Assert.Equal(7, r.Item2(1))
         Assert.True(Net.Art.Detected)
+        ' A node that was sent to answers from its port 6454.
+        Net.Art.SetLocalIPAddr = "127.0.0.1"
+        Net.Art.SetBroadcastAddr = "127.0.0.2"
+        Net.Art.SendDMX(1, {0}, 1)
+        Using node = Peer("127.0.0.2", 6454)
+            Dim d = Packet(0, &H50, 0, 0, 4, 0, 0, 1, 9)
+            node.Send(d, d.Length, "127.0.0.1", 6454)
+        End Using
+        Assert.Equal(4, NextDmx().Item1)
     End Sub
 
     <Fact>

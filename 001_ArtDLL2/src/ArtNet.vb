@@ -19,7 +19,7 @@ Public Class ArtNet
     Private RecieveThread As System.Threading.Thread
 
     ' Declare an network error event
-    Private Event NetworkError(ByVal ErrorStr As String)
+    Public Event NetworkError(ByVal ErrorStr As String)
 
     ' Declare an data arrival event
     Private Event DataArrival(ByVal data() As Byte)
@@ -545,7 +545,7 @@ Public Class ArtNet
         shrtArtNetUniverse(2) = 3
         shrtArtNetUniverse(3) = 4
         AddHandler DataArrival, AddressOf ArtRecieve
-        UDP_Client = New System.Net.Sockets.UdpClient(&H1936)
+        UDP_Client = New System.Net.Sockets.UdpClient()
         UDP_Listen(&H1936)
     End Sub
 

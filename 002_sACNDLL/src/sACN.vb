@@ -33,7 +33,7 @@ Public Class sACN
     Public Const E131_E131_UNIVERSE_DISCOVERY_INTERVAL As Byte = 10
     Public Const E131_NETWORK_DATA_LOSS_TIMEOUT As Integer = 2
     Public Const E131_DISCOVERY_UNIVERSE As Integer = &HFACE
-    Private Event NetworkError(ByVal ErrorStr As String)
+    Public Event NetworkError(ByVal ErrorStr As String)
     Private Event DataArrival(ByVal data() As Byte)
 
     Private Sub InitsACNPacket(ByVal iUniverse As Integer, ByVal iPriority As Byte)

@@ -62,7 +62,7 @@ Public Class ArtNet
     Const MaxDataLength As Int16 = &H1FF
 
     Private ArtNetHead() As Byte = {&H41, &H72, &H74, &H2D, &H4E, &H65, &H74, &H0}
-    Private ArtAddr() As Byte = {&H7F, 0, 0, 1, LoByte(&H1936), HiByte(&H1936)}
+    Private ArtAddr() As Byte = {&H7F, 0, 0, 1, LoByte(DefaultPort), HiByte(DefaultPort)}
     Private LocalIPAddress As String
     Private ArtShortName As String = "FreeStyler"
     Private ArtLongName As String = "Freestyler DMX controller"
@@ -285,7 +285,7 @@ Public Class ArtNet
             Exit Sub
         End Try
         ' Send the datapacket on the network
-        UDP_Send(BroadcastAddress, &H1936, DataArray)
+        UDP_Send(BroadcastAddress, DefaultPort, DataArray)
     End Sub
 
     Private Sub ArtRecieve(ByVal Data() As Byte)
@@ -314,7 +314,7 @@ Public Class ArtNet
                 Case OpOutput 'Output
                     bytOpCodeMsb = Data(10)
                     bytOpCodeLsb = Data(11)
-                    If bytOpCodeLsb <> &HE Then
+                    If bytOpCodeLsb <> ProtocolVersion Then
                         ' Wrong protocol version
                     End If
                     bytNetMsb = Data(12)
@@ -359,7 +359,7 @@ Public Class ArtNet
         ' Add physical port, always zero
         DataArray(13) = 0
         ' Send the datapacket on the local broadcast network
-        UDP_Send(BroadcastAddress, &H1936, DataArray)
+        UDP_Send(BroadcastAddress, DefaultPort, DataArray)
     End Sub
 
     Private Sub Send_ArtPollReply()
@@ -444,7 +444,7 @@ Public Class ArtNet
         Next
         DataArray(239) = OemUser
         ' Send the datapacket on the broadcast network
-        UDP_Send(BroadcastAddress, &H1936, DataArray)
+        UDP_Send(BroadcastAddress, DefaultPort, DataArray)
     End Sub
 
     Private Function UDP_Listen(ByVal Port As Integer) As Boolean
@@ -515,7 +515,7 @@ Public Class ArtNet
 
     ' Gets the most significant byte from a word
     Private Function HiByte(ByVal wParam As Int32)
-        HiByte = CInt(wParam \ 256) And &HFF&
+        HiByte = (wParam \ 256) And &HFF&
     End Function
 
     ' Gets the least significant byte from a word
@@ -546,7 +546,7 @@ Public Class ArtNet
         shrtArtNetUniverse(3) = 4
         AddHandler DataArrival, AddressOf ArtRecieve
         UDP_Client = New System.Net.Sockets.UdpClient()
-        UDP_Listen(&H1936)
+        UDP_Listen(DefaultPort)
     End Sub
 
 End Class

@@ -294,10 +294,10 @@ Public Class ArtNet
         Dim pType As Int16
         Dim shrtNumLen As Int16
         Dim shrtUniverse As Int16
-        Dim bytOpCodeMsb As Byte
-        Dim bytOpCodeLsb As Byte
-        Dim bytNetMsb As Byte
-        Dim bytNetLsb As Byte
+        Dim bytVersionMsb As Byte
+        Dim bytVersionLsb As Byte
+        Dim bytSequence As Byte
+        Dim bytPhysical As Byte
 
         ' Ignore all errors
         Try
@@ -312,13 +312,13 @@ Public Class ArtNet
 
             Select Case pType
                 Case OpOutput 'Output
-                    bytOpCodeMsb = Data(10)
-                    bytOpCodeLsb = Data(11)
-                    If bytOpCodeLsb <> ProtocolVersion Then
+                    bytVersionMsb = Data(10)
+                    bytVersionLsb = Data(11)
+                    If bytVersionLsb <> ProtocolVersion Then
                         ' Wrong protocol version
                     End If
-                    bytNetMsb = Data(12)
-                    bytNetLsb = Data(13)
+                    bytSequence = Data(12)
+                    bytPhysical = Data(13)
                     shrtUniverse = MakeInt16(Data(14), Data(15))
                     shrtNumLen = MakeInt16(Data(17), Data(16))
 

@@ -13,7 +13,7 @@ Public Class sACN
     ''' <summary>
     ''' 5568 is &amp;H15C0, so this stores 192 and then 21.
     ''' </summary>
-    Private sACNAddr() As Byte = {127, 0, 0, 1, LoByte(5568), HiByte(5568)}
+    Private sACNAddr() As Byte = {127, 0, 0, 1, LoByte(DefaultPort), HiByte(DefaultPort)}
     Private shrtsACNUniverse(3) As UInt16
     Private shrtsACNPriority(3) As Byte
     Const LongNameLength As UInt16 = 64
@@ -105,8 +105,6 @@ Public Class sACN
 
 
 
-            Dim s As Integer = System.Runtime.InteropServices.Marshal.SizeOf(sACNPacket(iUniverse))
-
         End With
 
 
@@ -133,11 +131,10 @@ Public Class sACN
 
 
     Private Sub JoinGroup(ByVal ip As IPAddress)
-        Dim arr As String = ip.ToString()
-        Dim S() As String = arr.Split(".")
+        Dim octets() As String = ip.ToString().Split(".")
         ' Only a first octet from 225 to 239 is joined, so 224.x.x.x addresses are sent to but
         ' never joined. Join failures are swallowed, and the address is still used for sending.
-        If ((Val(S(0)) > 224) And (Val(S(0)) <= 239)) Then
+        If ((Val(octets(0)) > 224) And (Val(octets(0)) <= 239)) Then
             Try
                 UDP_Client.JoinMulticastGroup(ip)
             Catch ex As Exception
@@ -147,9 +144,8 @@ Public Class sACN
 
     End Sub
     Private Sub LeaveGroup(ByVal ip As IPAddress)
-        Dim arr As String = ip.ToString()
-        Dim S() As String = arr.Split(".")
-        If ((Val(S(0)) > 224) And (Val(S(0)) <= 239)) Then
+        Dim octets() As String = ip.ToString().Split(".")
+        If ((Val(octets(0)) > 224) And (Val(octets(0)) <= 239)) Then
             Try
                 UDP_Client.DropMulticastGroup(ip)
             Catch ex As Exception
@@ -259,10 +255,7 @@ Public Class sACN
     ''' example, &amp;H10 becomes &amp;H1000, which is sent as 00 10.
     ''' </summary>
     Private Function End16(ByVal iNum As UInt16) As UInt16
-        Dim ret As UInt16
-        ret = ((iNum And &HFF) * &H100)
-        End16 = (ret Or ((iNum And -256) / &H100))
-        Return End16
+        Return ((iNum And &HFF) * &H100) Or ((iNum And -256) / &H100)
     End Function
 
     ''' <summary>

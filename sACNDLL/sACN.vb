@@ -192,20 +192,20 @@ Public Class sACN
         sACNPacket(Universe).ACNFramingSequence = byteSequenceNumber(Universe)
         sACNPacket(Universe).ACNFramingPriority = shrtsACNPriority(Universe)
 
-        Dim a As Byte() = StructToByte(sACNPacket(Universe))
+        Dim packet As Byte() = StructToByte(sACNPacket(Universe))
 
         Try
             ' The copy starts at offset 126, which is right after the start code at byte 125 of
             ' the 638-byte packet. Slots past DataLength keep their zeros, so every packet carries
             ' all 512 slots. If Data is shorter than DataLength, the packet is dropped without any
             ' event.
-            Buffer.BlockCopy(Data, 0, a, 126, DataLength)
+            Buffer.BlockCopy(Data, 0, packet, 126, DataLength)
         Catch ex As Exception
             Exit Sub
         End Try
 
 
-        Call UDP_Send(EndPointIP(Universe), a)
+        Call UDP_Send(EndPointIP(Universe), packet)
     End Sub
 
     Private Sub UDP_Send(ByVal EndPoint As IPEndPoint, ByVal Data() As Byte)

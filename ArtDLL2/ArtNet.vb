@@ -387,15 +387,15 @@ Public Class ArtNet
         DataArray(25) = 0
         ' Short name
         For pOffset = 26 To 26 + ArtShortName.Length - 1
-            DataArray(pOffset) = Asc(New String(ArtShortName.ToCharArray(pOffset - 26, 1)))
+            DataArray(pOffset) = Asc(ArtShortName.Chars(pOffset - 26))
         Next
         ' Long name
         For pOffset = 44 To 44 + ArtLongName.Length - 1
-            DataArray(pOffset) = Asc(New String(ArtLongName.ToCharArray(pOffset - 44, 1)))
+            DataArray(pOffset) = Asc(ArtLongName.Chars(pOffset - 44))
         Next
         ' Report text
         For pOffset = 108 To 108 + ArtNodeReport.Length - 1
-            DataArray(pOffset) = Asc(New String(ArtNodeReport.ToCharArray(pOffset - 108, 1)))
+            DataArray(pOffset) = Asc(ArtNodeReport.Chars(pOffset - 108))
         Next
 
         DataArray(172) = 0
